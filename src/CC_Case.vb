@@ -2089,7 +2089,7 @@ Public Class CC_Case
         End If
 
         myParams(2) = New SqlParameter("@VSTATUS", SqlDbType.VarChar)
-        If CType(DateEnd, Object) Is String.Empty Then
+        If CType(sStatus, Object) Is String.Empty Then
             myParams(2).Value = DBNull.Value
         Else
             myParams(2).Value = sStatus
