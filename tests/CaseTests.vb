@@ -207,18 +207,13 @@ Public Class CaseTests
     End Sub
 
     ''' <summary>
-    ''' Two clients whose surnames share a token no other client has, each with one case.
+    ''' The two clients of ClientTests.SaveTwoClients, each with one case.
     ''' </summary>
     Private Shared Function SaveTwoCases(ByRef strToken As String) As EC_Case()
-        strToken = UniqueText("Cas")
+        Dim arrClients() As EC_Client = ClientTests.SaveTwoClients(strToken)
         Dim arrCases(1) As EC_Case
         For i As Integer = 0 To 1
-            Dim objClient As EC_Client = NewClient(New CC_Client().GetGeneratedClientID())
-            objClient.Surname = strToken & {"Smith", "Jones"}(i)
-            objClient.Address = {"10 Oak Road", "20 Elm Street"}(i)
-            objClient.Postcode = {"AA1 1AA", "BB2 2BB"}(i)
-            Assert.True(New CC_Client().SaveClient(objClient))
-            arrCases(i) = NewCase(objClient.ApplIDN, SaveNewGrantOffice().GrantOfficeID)
+            arrCases(i) = NewCase(arrClients(i).ApplIDN, SaveNewGrantOffice().GrantOfficeID)
             arrCases(i).GrantTypeId = SaveNewGrantType("Search", "10").GrantTypeID
             arrCases(i).ContractorId = SaveNewContractor().ContractorId.ToString()
             arrCases(i).HA = (i + 1).ToString()

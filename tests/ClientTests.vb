@@ -87,7 +87,7 @@ Public Class ClientTests
     ''' Two clients whose surnames share a token no other client has, so every search below is
     ''' narrowed to them by that token.
     ''' </summary>
-    Private Shared Function SaveTwoClients(ByRef strToken As String) As EC_Client()
+    Friend Shared Function SaveTwoClients(ByRef strToken As String) As EC_Client()
         strToken = UniqueText("Grp")
         Dim objFirst As EC_Client = NewClient(New CC_Client().GetGeneratedClientID())
         Dim objSecond As EC_Client = NewClient(New CC_Client().GetGeneratedClientID())
