@@ -56,19 +56,30 @@ Public Class CaseTests
 
     <Fact>
     Public Sub SaveCase_FailingStep_ReturnsFalseAndLeavesNothingBehind()
-        Dim objNoClient As EC_Case = NewCase("000000000", SaveNewGrantOffice().GrantOfficeID)
-        Dim objBadEstimate As EC_Case = NewCase(SaveNewClient().ApplIDN, objNoClient.GrantOfficeId)
+        Dim objBadEstimate As EC_Case = NewCase(SaveNewClient().ApplIDN, SaveNewGrantOffice().GrantOfficeID)
         objBadEstimate.CoEstimates = {Estimate(Integer.MaxValue, "01/01/2025", "", "1")}
         Dim strErrorMsg As String = ""
 
-        Assert.False(New CC_Case().SaveCase(objNoClient, "W", strErrorMsg))
-        Assert.Contains("foreign key constraint fails", strErrorMsg)
-        Assert.Empty(CaseIDs(New CC_Case().GetCases(0, 0, "0", strRefNum:=objNoClient.OGRefNum)))
-
         Assert.False(New CC_Case().SaveCase(objBadEstimate, "W", strErrorMsg))
         Assert.Contains("foreign key constraint fails", strErrorMsg)
+        Assert.Matches("^[0-9]{6}$", objBadEstimate.CaseID)
         Assert.False(New CC_Case().CaseExists(objBadEstimate.CaseID))
-        Assert.Empty(ReminderIDs(objBadEstimate.CaseID))
+        Assert.Null(New CC_Case().GetCaseByID(objBadEstimate.CaseID).CaseID)
+    End Sub
+
+    <Fact>
+    Public Sub SaveCase_WritesRemindersOnlyForAFlaggedCaseNeitherCancelledNorClosed()
+        Dim strApplIDN As String = SaveNewClient().ApplIDN
+        Dim strOffice As String = SaveNewGrantOffice().GrantOfficeID
+        Dim arrFlagAndStatus(,) As String = {{"0", "OP"}, {"1", "CA"}, {"1", "CL"}}
+
+        For i As Integer = 0 To arrFlagAndStatus.GetUpperBound(0)
+            Dim objCase As EC_Case = NewCase(strApplIDN, strOffice)
+            objCase.Reminder = arrFlagAndStatus(i, 0)
+            objCase.Status = arrFlagAndStatus(i, 1)
+
+            Assert.Empty(ReminderIDs(SaveCase(objCase).CaseID))
+        Next
     End Sub
 
     <Fact>

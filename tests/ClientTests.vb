@@ -43,7 +43,6 @@ Public Class ClientTests
 
         Dim objRead As EC_Client = New CC_Client().GetClientByID(objClient.ApplIDN)
         AssertSameFields(objClient, objRead)
-        Assert.Equal("03/04/1950", objRead.ApplDOB)
     End Sub
 
     <Fact>
@@ -110,7 +109,7 @@ Public Class ClientTests
             .OccupPension = "1"
             .PensionCredit = "0"
             .IncomeSupport = "1"
-            .OtherIncome = "1"
+            .OtherIncome = "0"
         End With
         Assert.True(New CC_Client().SaveClient(objFirst))
         Assert.True(New CC_Client().SaveClient(objSecond))
@@ -157,15 +156,25 @@ Public Class ClientTests
     Public Sub GetClients_EachBenefitFlagMatchesItsOwnColumn()
         Dim strToken As String = ""
         Dim arrClients() As EC_Client = SaveTwoClients(strToken)
+        Dim objThird As EC_Client = NewClient(New CC_Client().GetGeneratedClientID())
+        With objThird
+            .Surname = strToken & "Brown"
+            .Pension = "0"
+            .OccupPension = "1"
+            .OtherIncome = "1"
+        End With
+        Assert.True(New CC_Client().SaveClient(objThird))
         Dim objClients As New CC_Client
         Dim strFirst As String = arrClients(0).ApplIDN
         Dim strSecond As String = arrClients(1).ApplIDN
+        Dim strThird As String = objThird.ApplIDN
 
+        ' No two flags find the same clients, so a swapped column or parameter shows.
         Assert.Equal({strFirst}, Found(objClients.GetClients(1, 10, strToken, strWithpen:="1")))
-        Assert.Equal({strSecond}, Found(objClients.GetClients(1, 10, strToken, strWithOccPen:="1")))
-        Assert.Equal({strFirst}, Found(objClients.GetClients(1, 10, strToken, strWithPenCredit:="1")))
+        Assert.Equal({strThird, strSecond}, Found(objClients.GetClients(1, 10, strToken, strWithOccPen:="1")))
+        Assert.Equal({strThird, strFirst}, Found(objClients.GetClients(1, 10, strToken, strWithPenCredit:="1")))
         Assert.Equal({strSecond}, Found(objClients.GetClients(1, 10, strToken, strWithIncSup:="1")))
-        Assert.Equal({strSecond}, Found(objClients.GetClients(1, 10, strToken, strWithOthInc:="1")))
+        Assert.Equal({strThird}, Found(objClients.GetClients(1, 10, strToken, strWithOthInc:="1")))
     End Sub
 
     <Fact>

@@ -13,6 +13,7 @@ Public Class ReminderTests
     <Fact>
     Public Sub Update_StoresThresholdsAndBlankBecomesNull()
         Dim objReminders As New CC_Reminder
+        Dim objBefore As DataRow = objReminders.GetReminders().Tables(0).Rows(9)
         Dim objReminder As New EC_Reminder
         objReminder.ReminderID = 10
         objReminder.Threshold = "21"
@@ -24,8 +25,8 @@ Public Class ReminderTests
             Assert.Equal(21, CInt(objRow("THRESHOLD")))
             Assert.Equal(DBNull.Value, objRow("TTTRBRT"))
         Finally
-            objReminder.Threshold = "14"
-            objReminder.TTTRBRT = "3"
+            objReminder.Threshold = objBefore("THRESHOLD").ToString()
+            objReminder.TTTRBRT = objBefore("TTTRBRT").ToString()
             objReminders.Update(objReminder)
         End Try
     End Sub

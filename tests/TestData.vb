@@ -281,13 +281,15 @@ Module TestData
     End Function
 
     ''' <summary>
-    ''' Page 2 of one row a page holds one row, and its TOTAL counts every row the list holds.
+    ''' Page 2 of one row a page holds the second row of the full list (the same key, its first
+    ''' column), and its TOTAL counts every row the list holds.
     ''' </summary>
     Public Sub AssertSecondPageAndTotal(ByVal fnList As Func(Of Integer, Integer, DataSet))
-        Dim nAll As Integer = fnList(0, 0).Tables(0).Rows.Count
+        Dim objAll As DataTable = fnList(0, 0).Tables(0)
         Dim objPage As DataSet = fnList(2, 1)
         Assert.Equal(1, objPage.Tables(0).Rows.Count)
-        Assert.Equal(nAll, CInt(objPage.Tables(1).Rows(0)("TOTAL")))
+        Assert.Equal(objAll.Rows(1)(0), objPage.Tables(0).Rows(0)(0))
+        Assert.Equal(objAll.Rows.Count, CInt(objPage.Tables(1).Rows(0)("TOTAL")))
     End Sub
 
     ''' <summary>
