@@ -1152,7 +1152,7 @@ Public Class CC_Case
             myParams(9).Value = strOrigin
 
             myParams(10) = New SqlParameter("@CHANGEDBY", SqlDbType.VarChar, 15)
-            myParams(10).Value = prmCase.AddedBy
+            myParams(10).Value = prmCase.ChangedBy
 
             myParams(11) = New SqlParameter("@STAGE", SqlDbType.VarChar, 6)
             myParams(11).Direction = ParameterDirection.Output
@@ -1345,7 +1345,7 @@ Public Class CC_Case
             myParams(25).Value = strOrigin
 
             myParams(26) = New SqlParameter("@CHANGEDBY", SqlDbType.VarChar, 15)
-            myParams(26).Value = prmCase.AddedBy
+            myParams(26).Value = prmCase.ChangedBy
 
         End With
 

@@ -92,7 +92,7 @@ Public Class CC_Professional
                                           0, objDataReader.Item("PROFESSIONALID"))
 
                     .Surname = IIf(objDataReader.Item("SURNAME") Is DBNull.Value, _
-                                     0, objDataReader.Item("SURNAME"))
+                                     String.Empty, objDataReader.Item("SURNAME"))
 
                     .Name = IIf(objDataReader.Item("NAME") Is DBNull.Value, _
                                                                String.Empty, objDataReader.Item("NAME"))
