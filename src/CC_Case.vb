@@ -2075,21 +2075,21 @@ Public Class CC_Case
         Dim dsCasestoExport As DataSet
 
         myParams(0) = New SqlParameter("@DATEINI", SqlDbType.DateTime)
-        If CType(DateIni, Object) Is String.Empty Then
+        If DateIni Is String.Empty Then
             myParams(0).Value = DBNull.Value
         Else
             myParams(0).Value = DateTime.Parse(DateIni, myDTFI)
         End If
 
         myParams(1) = New SqlParameter("@DATEEND", SqlDbType.DateTime)
-        If CType(DateEnd, Object) Is String.Empty Then
+        If DateEnd Is String.Empty Then
             myParams(1).Value = DBNull.Value
         Else
             myParams(1).Value = DateTime.Parse(DateEnd, myDTFI)
         End If
 
         myParams(2) = New SqlParameter("@VSTATUS", SqlDbType.VarChar)
-        If CType(sStatus, Object) Is String.Empty Then
+        If sStatus Is String.Empty Then
             myParams(2).Value = DBNull.Value
         Else
             myParams(2).Value = sStatus
@@ -2171,14 +2171,14 @@ Public Class CC_Case
         Dim dsQuerytoExport As DataSet
 
         myParams(0) = New SqlParameter("@DATEINI", SqlDbType.DateTime)
-        If CType(DateIni, Object) Is String.Empty Then
+        If DateIni Is String.Empty Then
             myParams(0).Value = DBNull.Value
         Else
             myParams(0).Value = DateTime.Parse(DateIni, myDTFI)
         End If
 
         myParams(1) = New SqlParameter("@DATEEND", SqlDbType.DateTime)
-        If CType(DateEnd, Object) Is String.Empty Then
+        If DateEnd Is String.Empty Then
             myParams(1).Value = DBNull.Value
         Else
             myParams(1).Value = DateTime.Parse(DateEnd, myDTFI)
