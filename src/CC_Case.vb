@@ -1836,7 +1836,6 @@ Public Class CC_Case
     ''' </summary>
     Private Sub DeleteCoEstimates(ByVal prmCase As EC_Case, ByVal sqlTran As SqlTransaction)
         Const strSP As String = "SP_CAMS_SET_DELETE_CASE_COESTIMATES"
-        Dim myEC_CoEstimates() As EC_CoEstimates = prmCase.CoEstimates
         Dim myParams(0) As SqlParameter
 
         myParams(0) = New SqlParameter("@CASEID", SqlDbType.Char, 6)

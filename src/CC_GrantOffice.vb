@@ -292,7 +292,6 @@ Public Class CC_GrantOffice
     ''' </summary>
     Private Sub DeleteGrantOfficeAdvisors(ByVal prmGrantOffice As EC_GrantOffice, ByVal sqlTran As SqlTransaction)
         Dim strSQL As String = "SP_CAMS_SET_DELETE_GRANTOFFICE_ADVISOR"
-        Dim arrAdvisors() As EC_GrantOffice_Advisor = prmGrantOffice.Advisors
         Dim prmArray(0) As SqlParameter
 
         prmArray(0) = New SqlParameter("@GRANTOFFICEID", SqlDbType.NChar, 2)
