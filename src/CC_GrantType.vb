@@ -46,8 +46,8 @@ Public Class CC_GrantType
                                                           String.Empty, objDataReader.Item("THRESHOLD"))
                 End While
             End With
-        Catch strEx As Exception
-            Throw strEx
+        Catch ex As Exception
+            Throw ex
         Finally
             ' The reader stays Nothing when ExecuteReader fails. Closing it also releases the
             ' connection SqlHelper opened.
@@ -139,10 +139,10 @@ Public Class CC_GrantType
                                       objParameters)
             objTransaction.Commit()
             bStatus = True
-        Catch strEx As Exception
+        Catch ex As Exception
             objTransaction.Rollback()
             bStatus = False
-            strErrorMsg = strEx.Message
+            strErrorMsg = ex.Message
         Finally
             If objConnection.State = ConnectionState.Open Then
                 objConnection.Close()
@@ -200,10 +200,10 @@ Public Class CC_GrantType
                                       objParameters)
             objTransaction.Commit()
             bStatus = True
-        Catch strEx As Exception
+        Catch ex As Exception
             objTransaction.Rollback()
             bStatus = False
-            strErrorMsg = strEx.Message
+            strErrorMsg = ex.Message
         Finally
             If objConnection.State = ConnectionState.Open Then
                 objConnection.Close()
@@ -251,10 +251,10 @@ Public Class CC_GrantType
                                       objParameters)
             objTransaction.Commit()
             bStatus = True
-        Catch strEx As Exception
+        Catch ex As Exception
             objTransaction.Rollback()
             bStatus = False
-            strErrorMsg = strEx.Message
+            strErrorMsg = ex.Message
         Finally
             If objConnection.State = ConnectionState.Open Then
                 objConnection.Close()

@@ -122,8 +122,8 @@ Public Class CC_Professional
                                                                                  String.Empty, objDataReader.Item("CHANGEDBY"))
                 End While
             End With
-        Catch strEx As Exception
-            Throw strEx
+        Catch ex As Exception
+            Throw ex
         Finally
             ' The reader stays Nothing when ExecuteReader itself fails, hence the check. Closing
             ' it also closes the connection SqlHelper opened for it.
@@ -202,12 +202,12 @@ Public Class CC_Professional
                                       objParameters)
             objTransaction.Commit()
             bStatus = True
-        Catch strEx As Exception
+        Catch ex As Exception
             ' Any failure undoes the whole call. strErrorMsg receives the exception message and
             ' the method returns False.
             objTransaction.Rollback()
             bStatus = False
-            strErrorMsg = strEx.Message
+            strErrorMsg = ex.Message
         Finally
             ' The connection is closed on both the success and the failure path.
             If objConnection.State = ConnectionState.Open Then
@@ -279,10 +279,10 @@ Public Class CC_Professional
                                       objParameters)
             objTransaction.Commit()
             bStatus = True
-        Catch strEx As Exception
+        Catch ex As Exception
             objTransaction.Rollback()
             bStatus = False
-            strErrorMsg = strEx.Message
+            strErrorMsg = ex.Message
         Finally
             If objConnection.State = ConnectionState.Open Then
                 objConnection.Close()
@@ -328,10 +328,10 @@ Public Class CC_Professional
                                       objParameters)
             objTransaction.Commit()
             bStatus = True
-        Catch strEx As Exception
+        Catch ex As Exception
             objTransaction.Rollback()
             bStatus = False
-            strErrorMsg = strEx.Message
+            strErrorMsg = ex.Message
         Finally
             If objConnection.State = ConnectionState.Open Then
                 objConnection.Close()

@@ -94,9 +94,9 @@ Public Class CC_Reminder
                                       strSPName, _
                                       objParameters)
             bStatus = True
-        Catch strEx As Exception
+        Catch ex As Exception
             bStatus = False
-            strErrorMsg = strEx.Message
+            strErrorMsg = ex.Message
         End Try
 
         Return bStatus
