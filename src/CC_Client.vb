@@ -183,9 +183,9 @@ Public Class CC_Client
 
         ' Open and BeginTransaction sit outside the Try, so a connection failure reaches the
         ' caller as an exception rather than as a False return.
-        Dim conName As SqlConnection = New SqlConnection(strConn)
-        conName.Open()
-        Dim objTrans As SqlTransaction = conName.BeginTransaction
+        Dim objConn As SqlConnection = New SqlConnection(strConn)
+        objConn.Open()
+        Dim objTrans As SqlTransaction = objConn.BeginTransaction
 
         Try
             SqlHelper.ExecuteNonQuery(objTrans, CommandType.StoredProcedure, strSQL, arParams)
@@ -196,8 +196,8 @@ Public Class CC_Client
             bReturn = False
         Finally
             ' The connection closes whether the call committed or rolled back.
-            If conName.State = ConnectionState.Open Then
-                conName.Close()
+            If objConn.State = ConnectionState.Open Then
+                objConn.Close()
             End If
         End Try
         Return bReturn
@@ -472,9 +472,9 @@ Public Class CC_Client
             arParams(42).Value = .ChangedBy
         End With
 
-        Dim conName As SqlConnection = New SqlConnection(strConn)
-        conName.Open()
-        Dim objTrans As SqlTransaction = conName.BeginTransaction
+        Dim objConn As SqlConnection = New SqlConnection(strConn)
+        objConn.Open()
+        Dim objTrans As SqlTransaction = objConn.BeginTransaction
 
         Try
             ' The procedure runs inside objTrans, so a failure part-way rolls back everything
@@ -492,8 +492,8 @@ Public Class CC_Client
             strErrorMsg = ex.Message()
 
         Finally
-            If conName.State = ConnectionState.Open Then
-                conName.Close()
+            If objConn.State = ConnectionState.Open Then
+                objConn.Close()
             End If
         End Try
 
@@ -673,9 +673,9 @@ Public Class CC_Client
             arParams(43).Value = .AddedBy
 
         End With
-        Dim conName As SqlConnection = New SqlConnection(strConn)
-        conName.Open()
-        Dim objTrans As SqlTransaction = conName.BeginTransaction
+        Dim objConn As SqlConnection = New SqlConnection(strConn)
+        objConn.Open()
+        Dim objTrans As SqlTransaction = objConn.BeginTransaction
 
         Try
             SqlHelper.ExecuteNonQuery(objTrans, CommandType.StoredProcedure, strSQL, arParams)
@@ -691,8 +691,8 @@ Public Class CC_Client
             strErrorMsg = ex.Message
 
         Finally
-            If conName.State = ConnectionState.Open Then
-                conName.Close()
+            If objConn.State = ConnectionState.Open Then
+                objConn.Close()
             End If
 
         End Try
@@ -718,9 +718,9 @@ Public Class CC_Client
             arParams(1).Value = .ChangedBy
         End With
 
-        Dim conName As SqlConnection = New SqlConnection(strConn)
-        conName.Open()
-        Dim objTrans As SqlTransaction = conName.BeginTransaction
+        Dim objConn As SqlConnection = New SqlConnection(strConn)
+        objConn.Open()
+        Dim objTrans As SqlTransaction = objConn.BeginTransaction
 
         Try
             SqlHelper.ExecuteNonQuery(objTrans, CommandType.StoredProcedure, strSQL, arParams)
@@ -736,8 +736,8 @@ Public Class CC_Client
             strErrorMsg = ex.Message
 
         Finally
-            If conName.State = ConnectionState.Open Then
-                conName.Close()
+            If objConn.State = ConnectionState.Open Then
+                objConn.Close()
             End If
         End Try
 
